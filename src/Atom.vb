@@ -18,7 +18,7 @@ Public Class Atom
         If (ReadFileType(f, m_FTYP)) Then
             s = EnumerateRootAtoms(f)
         Else
-            Err.Raise(1, Me, "Invalid media file specified, no 'ftyp' atom present.")
+            Err.Raise(1, Me.ToString(), "Invalid media file specified, no 'ftyp' atom present.")
         End If
         f.Close()
         f = Nothing
@@ -32,7 +32,7 @@ Public Class Atom
         If (ReadFileType(f, m_FTYP)) Then
             s = EnumerateAtoms(f, AtomPath)
         Else
-            Err.Raise(1, Me, "Invalid media file specified, no 'ftyp' atom present.")
+            Err.Raise(1, Me.ToString(), "Invalid media file specified, no 'ftyp' atom present.")
         End If
         f.Close()
         f = Nothing

@@ -126,7 +126,7 @@ Module Common
     Public Sub EnumerateAtoms(ByRef f As System.IO.FileStream, ByRef AtomList As ArrayList, ByRef AtomPathParts As String(), ByRef AtomPathPart As UInteger, ByVal Ex As Boolean, ByVal Length As UInteger, ByRef bDone As Boolean)
         Dim len As UInteger
         Dim h As AtomHeader
-        Dim Atom As String = String.Join(".", AtomPathParts, 0, AtomPathPart)
+        Dim Atom As String = String.Join(".", AtomPathParts, 0, CInt(AtomPathPart))
         Dim bFound As Boolean = False
         Debug.WriteLine("Enumerate Atoms Starting: " & f.Position & " Ending: " & Length)
 
@@ -141,7 +141,7 @@ Module Common
                         'we found our atom
                         AtomPathPart += 1
                         AdvanceIntoAtom(f, h.Name)
-                        len = CType((f.Position + h.Length - Common.AtomHeaderLength), UInteger)
+                        len = CType((h.Position + h.Length), UInteger)
                         EnumerateAtoms(f, AtomList, AtomPathParts, AtomPathPart, Ex, len, False)
                         AtomPathPart -= 1
                         bDone = True
