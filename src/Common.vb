@@ -1,6 +1,6 @@
 Imports System.Drawing
 Imports MiscUtil.Conversion
-Module Common
+Public Module Common
     Public Const AtomHeaderLength As UInteger = 8
     Public Const ITunesAtomPath As String = "moov.udta.meta.ilst"
     Private ReadOnly CodePageUTF8 As System.Text.Encoding = System.Text.Encoding.UTF8
@@ -277,7 +277,7 @@ Module Common
     Public Function ReadDataAtomImage(ByRef f As System.IO.FileStream, ByRef atom As AtomInfo) As ArtworkCollection
         Dim flags As UInteger = 0
         Dim header As AtomHeader
-        Dim CoverEnd As UInteger = f.Position + atom.Length
+        Dim CoverEnd As UInteger = atom.Position + atom.Length
         Dim artwork As ArtworkCollection
         Dim len As UInteger = 0
         Dim img As Image

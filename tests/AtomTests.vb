@@ -1,16 +1,10 @@
 Public Class AtomTests
-    Private Shared ReadOnly Ftyp As Byte() = MakeAtom("ftyp", Text.Encoding.ASCII.GetBytes("M4A "), BigEndian(0))
-
-    Private Shared Function Tag(ByVal name As String, ByVal value As String) As Byte()
-        Return MakeAtom(name, MakeAtom("data", BigEndian(1), BigEndian(0), Text.Encoding.UTF8.GetBytes(value)))
-    End Function
-
-    ' ftyp 0-16, moov 16-260 (mvhd 24, udta 132, meta 140, hdlr 152, ilst 184, ©nam 192, ©ART 220, free 248), free 260, mdat 268
+    ' ftyp 0-28, moov 28-272 (mvhd 36, udta 144, meta 152, hdlr 164, ilst 196, ©nam 204, ©ART 232, free 260), free 272, mdat 280
     Private Shared Function TaggedMp4() As String
         Return WriteMp4(Ftyp,
                         MakeAtom("moov", MakeAtom("mvhd", New Byte(99) {}),
                                  MakeAtom("udta", MakeAtom("meta", BigEndian(0), MakeAtom("hdlr", New Byte(23) {}),
-                                                           MakeAtom("ilst", Tag("©nam", "Song"), Tag("©ART", "Band")),
+                                                           MakeAtom("ilst", MakeTag("©nam", Text.Encoding.UTF8.GetBytes("Song")), MakeTag("©ART", Text.Encoding.UTF8.GetBytes("Band"))),
                                                            MakeAtom("free", New Byte(3) {})))),
                         MakeAtom("free"), MakeAtom("mdat", New Byte(15) {}))
     End Function
@@ -23,13 +17,13 @@ Public Class AtomTests
 
     <Fact>
     Public Sub GetAtomsByPathGivesTheFullNamesOfTheChildren()
-        Assert.Equal({"moov.udta.meta.ilst.©nam", "moov.udta.meta.ilst.©ART"}, New Atom(TaggedMp4()).GetAtoms("moov.udta.meta.ilst"))
+        Assert.Equal({"moov.udta.meta.ilst.©nam", "moov.udta.meta.ilst.©ART"}, New Atom(TaggedMp4()).GetAtoms(ITunesAtomPath))
     End Sub
 
     <Fact>
     Public Sub AtomInfoGivesNamePositionAndLengthOfEachChild()
-        Dim atoms As AtomInfo() = New AtomInfo(TaggedMp4()).GetAtoms("moov.udta.meta.ilst")
-        Assert.Equal({"©nam moov.udta.meta.ilst.©nam moov.udta.meta.ilst 192 28", "©ART moov.udta.meta.ilst.©ART moov.udta.meta.ilst 220 28"},
+        Dim atoms As AtomInfo() = New AtomInfo(TaggedMp4()).GetAtoms(ITunesAtomPath)
+        Assert.Equal({"©nam moov.udta.meta.ilst.©nam moov.udta.meta.ilst 204 28", "©ART moov.udta.meta.ilst.©ART moov.udta.meta.ilst 232 28"},
                      atoms.Select(Function(a) String.Join(" ", a.Name, a.FullName, a.Parent, a.Position, a.Length)))
     End Sub
 
@@ -44,6 +38,6 @@ Public Class AtomTests
         IO.File.WriteAllText(path, "This is a text file, not a media file.")
         Const Message As String = "Invalid media file specified, no 'ftyp' atom present."
         Assert.Equal(Message, Record.Exception(Sub() Call New Atom(path).GetAtoms()).Message)
-        Assert.Equal(Message, Record.Exception(Sub() Call New Atom(path).GetAtoms("moov.udta.meta.ilst")).Message)
+        Assert.Equal(Message, Record.Exception(Sub() Call New Atom(path).GetAtoms(ITunesAtomPath)).Message)
     End Sub
 End Class
