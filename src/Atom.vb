@@ -13,11 +13,12 @@ Public Class Atom
 
     Public Function GetAtoms() As String()
         Dim s(0) As String
-        Dim f As New System.IO.FileStream(m_FileName, IO.FileMode.Open)
+        Dim f As New System.IO.FileStream(m_FileName, IO.FileMode.Open, IO.FileAccess.Read)
         m_FTYP = New AtomFileType
         If (ReadFileType(f, m_FTYP)) Then
             s = EnumerateRootAtoms(f)
         Else
+            f.Close()
             Err.Raise(1, Me.ToString(), "Invalid media file specified, no 'ftyp' atom present.")
         End If
         f.Close()
@@ -32,6 +33,7 @@ Public Class Atom
         If (ReadFileType(f, m_FTYP)) Then
             s = EnumerateAtoms(f, AtomPath)
         Else
+            f.Close()
             Err.Raise(1, Me.ToString(), "Invalid media file specified, no 'ftyp' atom present.")
         End If
         f.Close()

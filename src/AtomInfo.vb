@@ -24,9 +24,9 @@ Public Class AtomInfo
 
     Public Function GetAtoms(ByVal AtomPath As String) As AtomInfo()
         Dim a(0) As AtomInfo
-        Dim f As New System.IO.FileStream(m_FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
-        a = EnumerateAtomsEx(f, AtomPath)
-        f.Close()
+        Using f As New System.IO.FileStream(m_FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+            a = EnumerateAtomsEx(f, AtomPath)
+        End Using
         Return a
     End Function
 

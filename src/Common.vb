@@ -153,10 +153,13 @@ Public Module Common
                             'drop back a bit
                             len = CType((f.Position + h.Length - 12), UInteger)
                             EnumerateAtoms(f, AtomList, AtomPathParts, AtomPathPart, Ex, len, bFound)
+                            AtomPathPart -= 1
                             If (bFound) Then Exit Sub
                         Else
                             bFound = False
+                            len = CType((h.Position + h.Length), UInteger)
                             EnumerateAtoms(f, AtomList, AtomPathParts, AtomPathPart, Ex, len, bFound)
+                            AtomPathPart -= 1
                             If (bFound) Then Exit Sub
                         End If
 

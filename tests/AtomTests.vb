@@ -13,6 +13,10 @@ Public Class AtomTests
     Public Sub GetAtomsListsTheRootAtomsAfterFtyp()
         Dim path As String = WriteMp4(Ftyp, MakeAtom("moov", MakeAtom("mvhd", New Byte(99) {})), MakeAtom("mdat", New Byte(15) {}))
         Assert.Equal({"moov", "mdat"}, New Atom(path).GetAtoms())
+        ' The file open elsewhere for reading only: listing only reads it too.
+        Using reader As New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            Assert.Equal({"moov", "mdat"}, New Atom(path).GetAtoms())
+        End Using
     End Sub
 
     <Fact>
@@ -30,6 +34,14 @@ Public Class AtomTests
     <Fact>
     Public Sub ListingMetaStopsAtItsEnd()
         Assert.Equal({"moov.udta.meta.hdlr", "moov.udta.meta.ilst", "moov.udta.meta.free"}, New Atom(TaggedMp4()).GetAtoms("moov.udta.meta"))
+    End Sub
+
+    <Fact>
+    Public Sub ListingByPathLooksOnlyInsideEachAtomOfThePath()
+        ' udta holds no meta; the meta beside it in moov is not moov.udta.meta.
+        Dim path As String = WriteMp4(Ftyp, MakeAtom("moov", MakeAtom("udta", MakeTag("©day", Text.Encoding.UTF8.GetBytes("2001"))),
+                                                     MakeAtom("meta", BigEndian(0), MakeAtom("ilst", MakeTag("©nam", Text.Encoding.UTF8.GetBytes("Song"))))))
+        Assert.Empty(New Atom(path).GetAtoms(ITunesAtomPath))
     End Sub
 
     <Fact>
