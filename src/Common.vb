@@ -40,24 +40,22 @@ Public Module Common
     End Function
 
     Public Function ReadUInt32(ByRef f As System.IO.FileStream) As UInteger
-        Dim len As UInteger = 0
+        Dim value As UInteger = 0
         Dim bytes(3) As Byte
         f.Read(bytes, 0, 4)
         Dim b As New BigEndianBitConverter
-        len = b.ToUInt32(bytes, 0)
+        value = b.ToUInt32(bytes, 0)
         b = Nothing
         bytes = Nothing
-        Return len
+        Return value
     End Function
 
     Public Function ReadAtomHeader(ByRef f As System.IO.FileStream) As AtomHeader
         Dim ah As New AtomHeader
-        Dim b As New BigEndianBitConverter
 
         ah.Position = f.Position
         ah.Length = ReadUInt32(f)
         ah.Name = ReadString1252(f, 4)
-        b = Nothing
 
         Return ah
     End Function
@@ -126,14 +124,14 @@ Public Module Common
     Public Sub EnumerateAtoms(ByRef f As System.IO.FileStream, ByRef AtomList As ArrayList, ByRef AtomPathParts As String(), ByRef AtomPathPart As UInteger, ByVal Ex As Boolean, ByVal Length As UInteger, ByRef bDone As Boolean)
         Dim len As UInteger
         Dim h As AtomHeader
-        Dim Atom As String = String.Join(".", AtomPathParts, 0, CInt(AtomPathPart))
+        Dim ParentPath As String = String.Join(".", AtomPathParts, 0, CInt(AtomPathPart))
         Dim bFound As Boolean = False
         Debug.WriteLine("Enumerate Atoms Starting: " & f.Position & " Ending: " & Length)
 
         While (f.Position < Length)
             h = PeekAtomHeader(f)
 
-            'we specified an AtomPathPart which wasn't found
+            'a part of the path is still to be found
             If (AtomPathPart < AtomPathParts.Length) Then
                 If (h.Name = AtomPathParts(AtomPathPart)) Then
                     Debug.WriteLine("Match: " & h.Name & " starts: " & f.Position & " ends: " & (f.Position + h.Length))
@@ -174,15 +172,15 @@ Public Module Common
                     With ai
                         .FileName = f.Name
                         .Name = h.Name
-                        .FullName = Atom & "." & h.Name
+                        .FullName = ParentPath & "." & h.Name
                         .Position = h.Position
                         .Length = h.Length
-                        .Parent = Atom
+                        .Parent = ParentPath
                     End With 'ai
                     AtomList.Add(ai)
                     ai = Nothing
                 Else
-                    AtomList.Add(Atom & "." & h.Name)
+                    AtomList.Add(ParentPath & "." & h.Name)
                 End If
                 AdvancePastAtom(f, h)
             End If
@@ -209,62 +207,57 @@ Public Module Common
     Public Function ReadDataAtomString(ByRef f As System.IO.FileStream, ByVal Atom As AtomInfo) As String
         Dim flags As UInteger = 0
         Dim header As AtomHeader
-        Dim copyright As String
+        Dim value As String
 
-        Dim i As UInteger = 0
+        Dim len As UInteger = 0
         f.Seek(Atom.Position, System.IO.SeekOrigin.Begin)
         f.Seek(8, IO.SeekOrigin.Current)
 
         header = Common.ReadAtomHeader(f)
         flags = Common.ReadUInt32(f)
         f.Seek(4, IO.SeekOrigin.Current)
-        i = header.Length - 16
+        len = header.Length - 16
 
-        copyright = ReadString(f, i)
+        value = ReadString(f, len)
         header = Nothing
-        Return copyright
+        Return value
     End Function
 
     Public Function ReadDataAtomUInt32(ByRef f As System.IO.FileStream, ByVal Atom As AtomInfo) As UInteger
         Dim flags As UInteger = 0
         Dim header As AtomHeader
-        Dim length As UInteger
+        Dim value As UInteger
 
-
-        Dim i As UInteger = 0
         f.Seek(Atom.Position, System.IO.SeekOrigin.Begin)
         f.Seek(8, IO.SeekOrigin.Current)
 
         header = Common.ReadAtomHeader(f)
         flags = Common.ReadUInt32(f)
         f.Seek(4, IO.SeekOrigin.Current)
-        i = header.Length - 16
 
-        length = ReadUInt32(f)
-        Return length
+        value = ReadUInt32(f)
+        Return value
     End Function
 
     Public Function ReadDataAtomByte(ByRef f As System.IO.FileStream, ByRef atom As AtomInfo) As Byte
         Dim flags As UInteger = 0
         Dim header As AtomHeader
-        Dim TrackNum As UInteger
+        Dim value As Byte
 
-        Dim i As UInteger = 0
         f.Seek(atom.Position, System.IO.SeekOrigin.Begin)
         f.Seek(8, IO.SeekOrigin.Current)
 
         header = Common.ReadAtomHeader(f)
         flags = Common.ReadUInt32(f)
         f.Seek(4, IO.SeekOrigin.Current)
-        TrackNum = ReadByte(f)
-        Return TrackNum
+        value = ReadByte(f)
+        Return value
     End Function
 
 
     Public Sub ReadDataAtomTrackNumber(ByRef f As System.IO.FileStream, ByRef atom As AtomInfo, ByRef TrackNum As Byte, ByRef TrackCount As Byte)
         Dim flags As UInteger = 0
         Dim header As AtomHeader
-        Dim i As UInteger = 0
 
         f.Seek(atom.Position, System.IO.SeekOrigin.Begin)
         f.Seek(8, IO.SeekOrigin.Current)
@@ -286,7 +279,6 @@ Public Module Common
         Dim img As Image
         Dim data() As Byte
         Dim ms As IO.MemoryStream
-        Dim markerEnd As UInteger = 0
         artwork = New ArtworkCollection
         f.Seek(atom.Position, System.IO.SeekOrigin.Begin)
         Debug.WriteLine("Covr atom starts: " & f.Position)
@@ -294,7 +286,6 @@ Public Module Common
         f.Seek(8, IO.SeekOrigin.Current)
         While (f.Position < CoverEnd)
             header = Common.ReadAtomHeader(f)
-            markerEnd = f.Position + header.Length - 8
             flags = Common.ReadUInt32(f)
             f.Seek(4, IO.SeekOrigin.Current)
             len = header.Length - 16
