@@ -9,7 +9,7 @@ Public Module Common
     Private Function BoundToRemaining(ByRef f As System.IO.FileStream, ByVal len As UInteger) As UInteger
         Dim remaining As Long = f.Length - f.Position
         If (remaining <= 0) Then Return 0
-        If (len > remaining) Then Return CUInt(remaining)
+        If (len > remaining) Then Return remaining
         Return len
     End Function
 
@@ -73,7 +73,7 @@ Public Module Common
         With AFType
             .MajorBrand = ReadString(f, 4)
             .MajorBrandVersion = ReadUInt32(f)
-            bytesLeft = CType((ah.Length - Common.AtomHeaderLength) - 8, UInteger)
+            bytesLeft = (ah.Length - Common.AtomHeaderLength) - 8
             .CompatibleBrands = ReadString(f, bytesLeft)
         End With
         ah = Nothing
@@ -139,7 +139,7 @@ Public Module Common
                         'we found our atom
                         AtomPathPart += 1
                         AdvanceIntoAtom(f, h.Name)
-                        len = CType((h.Position + h.Length), UInteger)
+                        len = h.Position + h.Length
                         EnumerateAtoms(f, AtomList, AtomPathParts, AtomPathPart, Ex, len, False)
                         AtomPathPart -= 1
                         bDone = True
@@ -149,13 +149,13 @@ Public Module Common
                         If (h.Name = "meta") Then
                             bFound = False
                             'drop back a bit
-                            len = CType((f.Position + h.Length - 12), UInteger)
+                            len = f.Position + h.Length - 12
                             EnumerateAtoms(f, AtomList, AtomPathParts, AtomPathPart, Ex, len, bFound)
                             AtomPathPart -= 1
                             If (bFound) Then Exit Sub
                         Else
                             bFound = False
-                            len = CType((h.Position + h.Length), UInteger)
+                            len = h.Position + h.Length
                             EnumerateAtoms(f, AtomList, AtomPathParts, AtomPathPart, Ex, len, bFound)
                             AtomPathPart -= 1
                             If (bFound) Then Exit Sub
