@@ -192,7 +192,7 @@ Public Module Common
             Case "meta"
                 f.Seek(12, IO.SeekOrigin.Current)
             Case Else
-                f.Seek(8, IO.SeekOrigin.Current)
+                f.Seek(Common.AtomHeaderLength, IO.SeekOrigin.Current)
         End Select
     End Sub
 
@@ -211,7 +211,7 @@ Public Module Common
 
         Dim len As UInteger = 0
         f.Seek(Atom.Position, System.IO.SeekOrigin.Begin)
-        f.Seek(8, IO.SeekOrigin.Current)
+        f.Seek(Common.AtomHeaderLength, IO.SeekOrigin.Current)
 
         header = Common.ReadAtomHeader(f)
         flags = Common.ReadUInt32(f)
@@ -229,7 +229,7 @@ Public Module Common
         Dim value As UInteger
 
         f.Seek(Atom.Position, System.IO.SeekOrigin.Begin)
-        f.Seek(8, IO.SeekOrigin.Current)
+        f.Seek(Common.AtomHeaderLength, IO.SeekOrigin.Current)
 
         header = Common.ReadAtomHeader(f)
         flags = Common.ReadUInt32(f)
@@ -245,7 +245,7 @@ Public Module Common
         Dim value As Byte
 
         f.Seek(atom.Position, System.IO.SeekOrigin.Begin)
-        f.Seek(8, IO.SeekOrigin.Current)
+        f.Seek(Common.AtomHeaderLength, IO.SeekOrigin.Current)
 
         header = Common.ReadAtomHeader(f)
         flags = Common.ReadUInt32(f)
@@ -260,7 +260,7 @@ Public Module Common
         Dim header As AtomHeader
 
         f.Seek(atom.Position, System.IO.SeekOrigin.Begin)
-        f.Seek(8, IO.SeekOrigin.Current)
+        f.Seek(Common.AtomHeaderLength, IO.SeekOrigin.Current)
 
         header = Common.ReadAtomHeader(f)
         flags = Common.ReadUInt32(f)
@@ -283,7 +283,7 @@ Public Module Common
         f.Seek(atom.Position, System.IO.SeekOrigin.Begin)
         Debug.WriteLine("Covr atom starts: " & f.Position)
         Debug.WriteLine("Covr atom length: " & atom.Length)
-        f.Seek(8, IO.SeekOrigin.Current)
+        f.Seek(Common.AtomHeaderLength, IO.SeekOrigin.Current)
         While (f.Position < CoverEnd)
             header = Common.ReadAtomHeader(f)
             flags = Common.ReadUInt32(f)
@@ -308,10 +308,10 @@ Public Module Common
         Dim data() As Byte
         Dim len As UInteger = 0
         f.Seek(atom.Position, System.IO.SeekOrigin.Begin)
-        f.Seek(8, IO.SeekOrigin.Current)
+        f.Seek(Common.AtomHeaderLength, IO.SeekOrigin.Current)
 
         header = Common.ReadAtomHeader(f)
-        Debug.WriteLine(f.Position + (header.Length - 8))
+        Debug.WriteLine(f.Position + (header.Length - Common.AtomHeaderLength))
         flags = Common.ReadUInt32(f)
         f.Seek(4, IO.SeekOrigin.Current)
         len = header.Length - 16
@@ -327,7 +327,7 @@ Public Module Common
         Dim genreID(0) As Byte
 
         f.Seek(atom.Position, System.IO.SeekOrigin.Begin)
-        f.Seek(8, IO.SeekOrigin.Current)
+        f.Seek(Common.AtomHeaderLength, IO.SeekOrigin.Current)
 
         header = Common.ReadAtomHeader(f)
         f.Seek(9, IO.SeekOrigin.Current)
